@@ -1,0 +1,240 @@
+Imports System.Management.Automation
+Imports CylaTia.Administration
+
+''' <summary>
+''' Set-CylaTiaAccess changes only the default mode stored for a right. It does not add or
+''' remove any address.
+''' </summary>
+<Cmdlet("Set", "CylaTiaAccess")> _
+Public Class SetAccessCommand
+    Inherits System.Management.Automation.Cmdlet
+
+    Private _Right As String
+    Private _Mode As Long
+
+    <Parameter(Mandatory:=True)> _
+    Public Property Right() As String
+        Get
+            Return _Right
+        End Get
+        Set(value As String)
+            _Right = value
+        End Set
+    End Property
+
+
+    <Parameter(Mandatory:=True)> _
+    Public Property Mode() As Long
+        Get
+            Return _Mode
+        End Get
+        Set(value As Long)
+            _Mode = value
+        End Set
+    End Property
+
+
+    Protected Overloads Overrides Sub ProcessRecord()
+
+        'Simply to set the default access rights
+        CylaTia.Administration.modConfig.SetDefaultAccessAuthorization(_Mode, _Right, "")
+
+    End Sub
+End Class
+
+''' <summary>
+''' Add-CylaTiaAccess grants a right to an address mask for the SYSTEM account. POP is handled
+''' separately, and any other Right value goes to SMTP access.
+''' </summary>
+<Cmdlet("Add", "CylaTiaAccess")> _
+Public Class SetAccessAddCommand
+    Inherits System.Management.Automation.Cmdlet
+
+    Private _Right As String
+    ''' <summary>
+    ''' -1 marks "Mode not supplied", so -1 can never be used as an explicit mode.
+    ''' </summary>
+    Private _Mode As Long = -1
+    Private _IP As String
+
+    <Parameter(Mandatory:=True)> _
+    Public Property Right() As String
+        Get
+            Return _Right
+        End Get
+        Set(value As String)
+            _Right = value
+        End Set
+    End Property
+
+    <Parameter()> _
+    Public Property Mode() As Long
+        Get
+            Return _Mode
+        End Get
+        Set(value As Long)
+            _Mode = value
+        End Set
+    End Property
+
+    <Parameter(Mandatory:=True)> _
+    Public Property IP() As String
+        Get
+            Return _IP
+        End Get
+        Set(value As String)
+            _IP = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' An empty IP makes the command do nothing, with no error. The address format is not
+    ''' checked here.
+    ''' </summary>
+    Protected Overloads Overrides Sub ProcessRecord()
+
+        Dim intMode As Integer = 0
+        'Get the default mode if it is not provided
+        If Me.Mode = -1 Then
+            ' With no Mode given, the stored default for the right is used, which is the value
+            ' Set-CylaTiaAccess writes.
+            intMode = modConfig.GetDefaultAccessAuthorization(_Right, "")
+        Else
+            ' Mode is a Long but is stored in an Integer. A value outside the Integer range
+            ' throws OverflowException here.
+            intMode = _Mode
+        End If
+
+        'Command assumes that all i/p format checking has occurred
+        If Not String.IsNullOrEmpty(_IP) Then
+
+            ' Only the value POP takes this branch; every other value is handled as SMTP.
+            If _Right = "POP" Then
+                Dim oPop3Access As New CylaTia.Administration.POPAccess
+                With oPop3Access
+                    .Host = ""
+                    .SetHost()
+                    .Account = "SYSTEM"
+                    .AddressMask = _IP
+                    .Mode = intMode
+                    .Right = modConfig.GetRight(_Right)
+                    .Status = 1
+
+                    If oPop3Access.AddAccess() <> 0 Then
+                        '   Error
+                    End If
+                End With
+            Else
+                Dim oSMTPAccess As New CylaTia.Administration.SMTPAccess
+                With oSMTPAccess
+                    .Host = ""
+                    .SetHost()
+                    .Account = "SYSTEM"
+                    .AddressMask = _IP
+                    .Mode = intMode
+                    .Right = modConfig.GetRight(_Right)
+                    .Status = 1
+
+                    If oSMTPAccess.AddAccess() <> 0 Then
+                        '   Error
+                    End If
+                End With
+            End If
+
+        End If
+    End Sub
+End Class
+
+''' <summary>
+''' Remove-CylaTiaAccess builds the entry with the same fields as Add-CylaTiaAccess (SYSTEM
+''' account, mask, mode, right, status 1) and then calls RemoveAccess.
+''' </summary>
+<Cmdlet("Remove", "CylaTiaAccess")> _
+Public Class SetAccessRemoveCommand
+    Inherits System.Management.Automation.Cmdlet
+
+    Private _Right As String
+    Private _Mode As Long = -1
+    Private _IP As String
+
+    <Parameter(Mandatory:=True)> _
+    Public Property Right() As String
+        Get
+            Return _Right
+        End Get
+        Set(value As String)
+            _Right = value
+        End Set
+    End Property
+
+    <Parameter()> _
+    Public Property Mode() As Long
+        Get
+            Return _Mode
+        End Get
+        Set(value As Long)
+            _Mode = value
+        End Set
+    End Property
+
+    <Parameter(Mandatory:=True)> _
+    Public Property IP() As String
+        Get
+            Return _IP
+        End Get
+        Set(value As String)
+            _IP = value
+        End Set
+    End Property
+
+    Protected Overloads Overrides Sub ProcessRecord()
+
+        'Get the default mode if it is not provided
+        Dim intMode As Integer = 0
+        If Me.Mode = -1 Then
+            ' Same default-mode rule as in Add-CylaTiaAccess: -1 means the stored default for
+            ' the right.
+            intMode = modConfig.GetDefaultAccessAuthorization(_Right, "")
+        Else
+            intMode = _Mode
+        End If
+
+
+        'Command assumes that all format checking has occurred
+        If Not String.IsNullOrEmpty(_IP) Then
+
+            If _Right = "POP" Then
+                Dim oPop3Access As New CylaTia.Administration.POPAccess
+                With oPop3Access
+                    .Host = ""
+                    .SetHost()
+                    .Account = "SYSTEM"
+                    .AddressMask = _IP
+                    .Mode = intMode
+                    .Right = modConfig.GetRight(_Right)
+                    .Status = 1
+
+                    If oPop3Access.RemoveAccess() <> 0 Then
+                        '   Error
+                    End If
+                End With
+            Else
+                Dim oSMTPAccess As New CylaTia.Administration.SMTPAccess
+                With oSMTPAccess
+                    .Host = ""
+                    .SetHost()
+                    .Account = "SYSTEM"
+                    .AddressMask = _IP
+                    .Mode = intMode
+                    .Right = modConfig.GetRight(_Right)
+                    .Status = 1
+
+                    If oSMTPAccess.RemoveAccess() <> 0 Then
+                        '   Error
+                    End If
+                End With
+            End If
+
+        End If
+    End Sub
+End Class
