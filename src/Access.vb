@@ -238,3 +238,148 @@ Public Class SetAccessRemoveCommand
         End If
     End Sub
 End Class
+
+''' <summary>
+''' Lists POP or SMTP/RELAY access rules for the given right and writes them as one list object.
+''' Any other right writes nothing.
+''' </summary>
+<Cmdlet("Get", "CylaTiaAccess")> _
+Public Class GetAccessCommand
+  Inherits Cmdlet
+
+  Private _Right As String
+  ''' <summary>
+  ''' -1 means no mode was supplied, so ProcessRecord takes the configured default for the right
+  ''' instead.
+  ''' </summary>
+  Private _Mode As Long = -1
+
+  Private Class Access
+    Public Mode As Long
+    Public AddressMask As String
+    Public Status As Long
+    Public Account As String
+    Public Right As String
+  End Class
+  <Parameter(Mandatory:=True)> _
+  Public Property Right() As String
+    Get
+      Return _Right
+    End Get
+    Set(ByVal value As String)
+      ' Stored upper-cased so that "pop" or "relay" still match the comparisons in
+      ' ProcessRecord.
+      _Right = value.ToUpper
+    End Set
+  End Property
+  <Parameter()> _
+  Public Property Mode() As Long
+    Get
+      Return _Mode
+    End Get
+    Set(ByVal value As Long)
+      _Mode = value
+    End Set
+  End Property
+
+  Protected Overrides Sub ProcessRecord()
+    If Not String.IsNullOrEmpty(_Right) Then
+      Dim count As Integer
+      Dim msAccess As New List(Of Administration.SMTPAccess)
+      Dim psAccess As New List(Of Administration.POPAccess)
+      count = 0
+      ' An explicit Mode overrides the configured default authorization for this right.
+      If Mode = -1 Then
+        count = modConfig.GetDefaultAccessAuthorization(_Right, "")
+      Else
+        count = _Mode
+      End If
+
+      If _Right = "POP" Then
+        Using pop As New Administration.POPAccess
+
+          With pop
+            .Host = ""
+            .SetHost()
+            .Account = ""
+            .AddressMask = ""
+            .Mode = count
+            .Right = modConfig.GetRight(_Right)
+            .Status = -1
+
+            Dim found As Integer = .FindFirstAccess()
+            If found = 1 Then
+              Do
+                Dim _pop As New Administration.POPAccess
+                With _pop
+                  .Account = pop.Account
+                  .AddressMask = pop.AddressMask
+                  .Mode = pop.Mode
+                  .Right = pop.Right
+                  .Status = pop.Status
+                End With
+                psAccess.Add(_pop)
+                ' Each found record overwrites the search object's fields. They are copied into
+                ' a new object first, then the filter is reset before FindNextAccess.
+                pop.Account = ""
+                pop.AddressMask = ""
+                pop.Mode = count
+                pop.Right = modConfig.GetRight(_Right)
+                pop.Status = -1
+              Loop While pop.FindNextAccess() = 1
+            End If
+
+            ' FindClose runs even when FindFirstAccess found nothing.
+            .FindClose()
+          End With
+
+        End Using
+
+        ' The whole list is written as a single object, and an empty list when nothing matched.
+        Me.WriteObject(psAccess)
+      End If
+      ' SMTP and RELAY both search SMTPAccess and differ only in the Right value from GetRight.
+      If _Right = "SMTP" Or _Right = "RELAY" Then
+        'SMTP Send and SMTP Relays
+        Using smtp As New Administration.SMTPAccess
+
+          With smtp
+            .Host = ""
+            .SetHost()
+            .Account = ""
+            .AddressMask = ""
+            .Mode = count
+            .Right = modConfig.GetRight(_Right)
+            .Status = -1
+
+            If smtp.FindFirstAccess() = 1 Then
+
+              Do
+                Dim _smtp As New Administration.SMTPAccess
+                With _smtp
+                  .Account = smtp.Account
+                  .AddressMask = smtp.AddressMask
+                  .Mode = smtp.Mode
+                  .Right = smtp.Right
+                  .Status = smtp.Status
+                End With
+                msAccess.Add(_smtp)
+
+                smtp.Account = ""
+                smtp.AddressMask = ""
+                smtp.Mode = count
+                smtp.Right = modConfig.GetRight(_Right)
+                smtp.Status = -1
+              Loop While smtp.FindNextAccess() = 1
+            End If
+
+            smtp.FindClose()
+          End With
+        End Using
+
+        Me.WriteObject(msAccess)
+      End If
+    End If
+  End Sub
+
+End Class

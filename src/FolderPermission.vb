@@ -117,11 +117,6 @@ Public Class GetFolderPermissionCommand
   End Function
 
   Protected Overrides Sub ProcessRecord()
-    If _Recurse.IsPresent Then
-
-    Else
-
-
       Dim vwAccess As DataView
       Dim Access As DataRow
 
@@ -138,17 +133,27 @@ Public Class GetFolderPermissionCommand
       security.CurrentUser = _Mailbox
       shareIdentity = "SF:" & _Account.ToUpperInvariant & "/" & _Mailbox.ToUpperInvariant & "/" & _SharePath.ToUpperInvariant
 
-      vwAccess = security.GetAccess(_SharePath, "")
+      ' With Recurse, every folder below the folder follows it in the same table.
+      Dim folders As New List(Of String) From {_SharePath}
+      If _Recurse.IsPresent Then
+        Dim root As String = security.GetStorePathFromResource(_SharePath, _Mailbox)
+        For Each folder As String In IO.Directory.GetDirectories(root, "*", IO.SearchOption.AllDirectories)
+          folders.Add(IO.Path.Combine(_SharePath, IO.Path.GetRelativePath(root, folder)))
+        Next
+      End If
+
+      For Each folder As String In folders
+      vwAccess = security.GetAccess(folder, "")
 
       ' When GetAccess returns Nothing, only the two header lines are written.
       If Not vwAccess Is Nothing Then
         For Each Access In vwAccess.Table.Rows
-          Me.WriteObject(String.Format("{0}" & ControlChars.Tab & "{1}" & ControlChars.Tab & "{2}", _SharePath, Access.Item("USER"), GetAccessString(Access.Item("ACL"))))
+          Me.WriteObject(String.Format("{0}" & ControlChars.Tab & "{1}" & ControlChars.Tab & "{2}", folder, Access.Item("USER"), GetAccessString(Access.Item("ACL"))))
 
         Next
       End If
+      Next
 
-    End If
   End Sub
 End Class
 ''' <summary>

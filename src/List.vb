@@ -86,7 +86,7 @@ Public Class NewListCommand
                 End If
 
 
-                ProvisionCylaTia.CreateList(_PostofficeName, _ListName, ProvisionCylaTia.MailListType.MODERATED, _EmailAddress, _ModeratorEMailAddress, _Description, 1, "")
+                ProvisionCylaTia.CreateList(_PostofficeName, _ListName, oListType, _EmailAddress, _ModeratorEMailAddress, _Description, 1, "")
 
             Else
                 Throw New Exception("Invalid Argument Email Address")

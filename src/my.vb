@@ -122,3 +122,16 @@ Namespace My
         End Property
     End Module
 End Namespace
+
+Namespace My
+    ''' <summary>
+    ''' My.Computer, which the compiler supplies only for a Windows project type: here only its
+    ''' FileSystem, the Visual Basic runtime's own.
+    ''' </summary>
+    Friend NotInheritable Class Computer
+
+        Friend NotInheritable Class FileSystem
+            Inherits Global.Microsoft.VisualBasic.FileIO.FileSystem
+        End Class
+    End Class
+End Namespace
