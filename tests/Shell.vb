@@ -18,7 +18,7 @@ Public MustInherit Class Shell
     Protected Function Run(script As String) As List(Of Object)
         Using ps As PowerShell = PowerShell.Create()
             ps.AddScript("Import-Module '" & Path.Combine(AppContext.BaseDirectory, "CylaTiaProvisionCommand.dll") & "'" & vbLf & script)
-            Dim results As List(Of Object) = ps.Invoke().Select(Function(r) r.BaseObject).ToList
+            Dim results As List(Of Object) = ps.Invoke().Select(Function(r) r?.BaseObject).ToList
             If ps.HadErrors Then Throw ps.Streams.Error(0).Exception
             Return results
         End Using
