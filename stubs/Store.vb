@@ -100,14 +100,13 @@ Namespace CylaTia.Administration
             Dim rows As New List(Of StoredRecord)
             If Not File.Exists(FileOf(type)) Then Return rows
             Dim lines As String() = File.ReadAllLines(FileOf(type))
-            Dim header As String() = lines(0).Split(ControlChars.Tab)
+            Dim fields As FieldInfo() = Columns(type)
+            Dim header As FieldInfo() = lines(0).Split(ControlChars.Tab).Select(Function(name) fields.FirstOrDefault(Function(f) f.Name = name)).ToArray
             For Each line As String In lines.Skip(1)
                 Dim cells As String() = line.Split(ControlChars.Tab)
                 Dim row As StoredRecord = CType(Activator.CreateInstance(type), StoredRecord)
                 For i As Integer = 0 To Math.Min(header.Length, cells.Length) - 1
-                    Dim name As String = header(i)
-                    Dim f As FieldInfo = Columns(type).FirstOrDefault(Function(c) c.Name = name)
-                    If f IsNot Nothing Then f.SetValue(row, Convert.ChangeType(cells(i), f.FieldType, CultureInfo.InvariantCulture))
+                    If header(i) IsNot Nothing Then header(i).SetValue(row, Convert.ChangeType(cells(i), header(i).FieldType, CultureInfo.InvariantCulture))
                 Next
                 row.Refresh()
                 rows.Add(row)
