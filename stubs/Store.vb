@@ -79,9 +79,14 @@ Namespace CylaTia.Administration
             Return Path.Combine(Folder(), "mail", postoffice, mailbox)
         End Function
 
+        Private ReadOnly ColumnsOf As New Concurrent.ConcurrentDictionary(Of Type, FieldInfo())
+
+        ''' <summary>
+        ''' The fields a record type keeps, found once for each type.
+        ''' </summary>
         Function Columns(type As Type) As FieldInfo()
-            Return type.GetFields(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance) _
-                .Where(Function(f) f.DeclaringType IsNot GetType(StoredRecord)).ToArray
+            Return ColumnsOf.GetOrAdd(type, Function(t) t.GetFields(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance) _
+                .Where(Function(f) f.DeclaringType IsNot GetType(StoredRecord)).ToArray)
         End Function
 
         Private Function FileOf(type As Type) As String
