@@ -110,7 +110,7 @@ Public Class SetAccessAddCommand
 
             ' Only the value POP takes this branch; every other value is handled as SMTP.
             If _Right = "POP" Then
-                Dim oPop3Access As New CylaTia.Administration.POPAccess
+                Using oPop3Access As New CylaTia.Administration.POPAccess
                 With oPop3Access
                     .Host = ""
                     .SetHost()
@@ -121,11 +121,12 @@ Public Class SetAccessAddCommand
                     .Status = 1
 
                     If oPop3Access.AddAccess() <> 0 Then
-                        '   Error
+                        Throw New Exception("Unable to add access")
                     End If
                 End With
+                End Using
             Else
-                Dim oSMTPAccess As New CylaTia.Administration.SMTPAccess
+                Using oSMTPAccess As New CylaTia.Administration.SMTPAccess
                 With oSMTPAccess
                     .Host = ""
                     .SetHost()
@@ -136,9 +137,10 @@ Public Class SetAccessAddCommand
                     .Status = 1
 
                     If oSMTPAccess.AddAccess() <> 0 Then
-                        '   Error
+                        Throw New Exception("Unable to add access")
                     End If
                 End With
+                End Using
             End If
 
         End If
@@ -204,7 +206,7 @@ Public Class SetAccessRemoveCommand
         If Not String.IsNullOrEmpty(_IP) Then
 
             If _Right = "POP" Then
-                Dim oPop3Access As New CylaTia.Administration.POPAccess
+                Using oPop3Access As New CylaTia.Administration.POPAccess
                 With oPop3Access
                     .Host = ""
                     .SetHost()
@@ -215,11 +217,12 @@ Public Class SetAccessRemoveCommand
                     .Status = 1
 
                     If oPop3Access.RemoveAccess() <> 0 Then
-                        '   Error
+                        Throw New Exception("Unable to remove access")
                     End If
                 End With
+                End Using
             Else
-                Dim oSMTPAccess As New CylaTia.Administration.SMTPAccess
+                Using oSMTPAccess As New CylaTia.Administration.SMTPAccess
                 With oSMTPAccess
                     .Host = ""
                     .SetHost()
@@ -230,9 +233,10 @@ Public Class SetAccessRemoveCommand
                     .Status = 1
 
                     If oSMTPAccess.RemoveAccess() <> 0 Then
-                        '   Error
+                        Throw New Exception("Unable to remove access")
                     End If
                 End With
+                End Using
             End If
 
         End If

@@ -128,7 +128,7 @@ Public Class GetPlatformCommand
                     Case "text"
                         Select Case .datatype
                             Case "regsz"
-                                SettingDataType = "string"
+                                SettingControl = "string"
                             Case "dword"
                                 SettingControl = "dword"
                             Case Else

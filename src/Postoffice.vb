@@ -160,8 +160,7 @@ Public Class SetPostofficeCommand
   Protected Overrides Sub ProcessRecord()
     Dim pPostfix As Administration.Settings.Setting
 
-    ' An unknown setting name writes nothing and throws nothing here, while
-    ' Get-CylaTiaPostoffice throws for it.
+    ' An unknown setting name throws, as it does in Get-CylaTiaPostoffice.
     pPostfix = Administration.Settings.GetControl(_SettingName, Nothing)
     If Not pPostfix Is Nothing Then
       Dim pKey As New Dictionary(Of String, String)
@@ -173,6 +172,8 @@ Public Class SetPostofficeCommand
         Throw New Exception("Unable to set value")
       End If
 
+    Else
+      Throw New ArgumentException("Invalid setting name", _SettingName)
     End If
 
 

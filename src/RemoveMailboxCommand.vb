@@ -33,10 +33,12 @@ Public Class RemoveMailboxCommand
     End Property
 
     Protected Overrides Sub ProcessRecord()
-        ' Mailbox is optional, but without it nothing is removed and no error is raised.
+        ' Mailbox is optional, but without it nothing is removed and an error is raised.
         If Not String.IsNullOrEmpty(_MailboxName) And Not String.IsNullOrEmpty(_PostofficeName) Then
             ' The mailbox name comes first, then the post office.
             ProvisionCylaTia.RemoveMailbox(_MailboxName, _PostofficeName)
+        Else
+            Throw New Exception("Need to specify postoffice and mailbox")
         End If
     End Sub
 

@@ -16,6 +16,8 @@ Public Class AccessTests
         Run("Add-CylaTiaAccess -Right RELAY -IP 127.0.0.0/8 -Mode 1")
         Run("Add-CylaTiaAccess -Right POP -IP 127.0.0.2")
         Run("Add-CylaTiaAccess -Right POP -IP 127.0.0.3 -Mode 2")
+        Assert.Equal("Unable to add access", Fails("Add-CylaTiaAccess -Right POP -IP 127.0.0.3 -Mode 2"))
+        Assert.Equal("Unable to add access", Fails("Add-CylaTiaAccess -Right SMTP -IP 127.0.0.1 -Mode 1"))
 
         Assert.Equal({"SYSTEM 127.0.0.1 1 2 1"}, Rules("-Right smtp"))
         Assert.Equal({"SYSTEM 127.0.0.0/8 1 3 1"}, Rules("-Right Relay -Mode 1"))
@@ -34,5 +36,7 @@ Public Class AccessTests
 
         Assert.Empty(Rules("-Right POP -Mode 1"))
         Assert.Equal({"SYSTEM 127.0.0.2 1 2 1"}, Rules("-Right SMTP -Mode 1"))
+        Assert.Equal("Unable to remove access", Fails("Remove-CylaTiaAccess -Right POP -IP 127.0.0.2 -Mode 1"))
+        Assert.Equal("Unable to remove access", Fails("Remove-CylaTiaAccess -Right SMTP -IP 127.0.0.3 -Mode 1"))
     End Sub
 End Class

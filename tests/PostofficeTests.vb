@@ -128,7 +128,7 @@ Public Class PostofficeTests
     Public Sub UnknownSettingNamesGetEachCmdletsOwnAnswer()
         MakeSales()
 
-        Assert.Empty(Run("Set-CylaTiaPostoffice -Postoffice Sales -Setting Nope -Value 1"))
+        Assert.Contains("Invalid setting name", Fails("Set-CylaTiaPostoffice -Postoffice Sales -Setting Nope -Value 1"))
         Assert.Contains("Invalid setting name", Fails("Get-CylaTiaPostoffice -Postoffice Sales -Setting Nope"))
         Assert.Equal("Setting not found", Fails("Get-CylaTiaDomain -Domain a.test -Setting Nope"))
         Assert.Equal("Setting not found", Fails("Set-CylaTiaDomain -Domain a.test -Setting Nope -Value 1"))
