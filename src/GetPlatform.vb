@@ -42,7 +42,9 @@ Public Class SetPlatformCommand
             ' object first.
             oSetting.value = _Value
 
-            oSetting.SetValue(Nothing)
+            If Not oSetting.SetValue(Nothing) Then
+                Throw New Exception("Unable to set value")
+            End If
         Else
             ' An unknown setting name raises ArgumentNullException, with the setting name as
             ' the parameter name.

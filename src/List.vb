@@ -266,7 +266,9 @@ Public Class SetListCommand
                 ' "Mailbox".
                 oDictionaryIndex.Add("List", _ListName)
                 oSetting.value = _Value
-                oSetting.SetValue(oDictionaryIndex)
+                If Not oSetting.SetValue(oDictionaryIndex) Then
+                    Throw New Exception("Unable to set value")
+                End If
             Else
                 Throw New Exception("Setting not found")
 

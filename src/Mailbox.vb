@@ -184,7 +184,9 @@ Public Class SetMailboxCommand
                 oDictionaryIndex.Add("Mailbox", _MailboxName)
                 ' The value is assigned before SetValue, which takes only the scope index.
                 oSetting.value = _Value
-                oSetting.SetValue(oDictionaryIndex)
+                If Not oSetting.SetValue(oDictionaryIndex) Then
+                    Throw New Exception("Unable to set value")
+                End If
             Else
                 'Get custom setting
                 Dim intCustomSetting As Integer = Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Provision", "Custom options", 0, "")

@@ -74,6 +74,7 @@ Public Class GroupListTests
             $null = $s.FetchControlValue($index)
             $s.value"))
         Assert.Equal("Setting not found", Fails("Set-CylaTiaList -Postoffice Sales -ListName news -Setting Nope -Value 1"))
+        Assert.Equal("Unable to set value", Fails("Set-CylaTiaList -Postoffice Sales -ListName olds -Setting ListDigest -Value 1"))
     End Sub
 
     <Fact>

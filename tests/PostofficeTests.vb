@@ -97,6 +97,7 @@ Public Class PostofficeTests
         Dim unknown As Exception = Assert.ThrowsAny(Of Exception)(Sub() Run("Set-CylaTiaPlatform -Setting Nope -Value 1"))
         Assert.IsType(Of ArgumentNullException)(unknown)
         Assert.Contains("Setting is not defined", unknown.Message)
+        Assert.Equal("Unable to set value", Fails("Set-CylaTiaPlatform -Setting PostofficeEnabled -Value 0"))
         Assert.Contains("Invalid setting name", Fails("Get-CylaTiaPlatform -Setting Nope"))
         Assert.Contains("Unable to fetch value", Fails("Get-CylaTiaPlatform -Setting PostofficeEnabled"))
     End Sub
@@ -122,6 +123,7 @@ Public Class PostofficeTests
         Assert.Equal("Setting Value not found", Fails("Get-CylaTiaMailbox -Postoffice Sales -Mailbox nobody -Setting MailboxAutoReply"))
         Assert.Equal("Unable to set value", Fails("Set-CylaTiaDomain -Domain z.test -Setting DomainCatchAll -Value jo"))
         Assert.Equal("Unable to set value", Fails("Set-CylaTiaPostoffice -Postoffice Sales -Setting DomainCatchAll -Value jo"))
+        Assert.Equal("Unable to set value", Fails("Set-CylaTiaMailbox -Postoffice Sales -Mailbox nobody -Setting MailboxAutoReply -Value 1"))
     End Sub
 
     <Fact>
