@@ -111,35 +111,35 @@ Public Class SetAccessAddCommand
             ' Only the value POP takes this branch; every other value is handled as SMTP.
             If _Right = "POP" Then
                 Using oPop3Access As New CylaTia.Administration.POPAccess
-                With oPop3Access
-                    .Host = ""
-                    .SetHost()
-                    .Account = "SYSTEM"
-                    .AddressMask = _IP
-                    .Mode = intMode
-                    .Right = modConfig.GetRight(_Right)
-                    .Status = 1
+                    With oPop3Access
+                        .Host = ""
+                        .SetHost()
+                        .Account = "SYSTEM"
+                        .AddressMask = _IP
+                        .Mode = intMode
+                        .Right = modConfig.GetRight(_Right)
+                        .Status = 1
 
-                    If oPop3Access.AddAccess() <> 0 Then
-                        Throw New Exception("Unable to add access")
-                    End If
-                End With
+                        If oPop3Access.AddAccess() <> 0 Then
+                            Throw New Exception("Unable to add access")
+                        End If
+                    End With
                 End Using
             Else
                 Using oSMTPAccess As New CylaTia.Administration.SMTPAccess
-                With oSMTPAccess
-                    .Host = ""
-                    .SetHost()
-                    .Account = "SYSTEM"
-                    .AddressMask = _IP
-                    .Mode = intMode
-                    .Right = modConfig.GetRight(_Right)
-                    .Status = 1
+                    With oSMTPAccess
+                        .Host = ""
+                        .SetHost()
+                        .Account = "SYSTEM"
+                        .AddressMask = _IP
+                        .Mode = intMode
+                        .Right = modConfig.GetRight(_Right)
+                        .Status = 1
 
-                    If oSMTPAccess.AddAccess() <> 0 Then
-                        Throw New Exception("Unable to add access")
-                    End If
-                End With
+                        If oSMTPAccess.AddAccess() <> 0 Then
+                            Throw New Exception("Unable to add access")
+                        End If
+                    End With
                 End Using
             End If
 
@@ -207,35 +207,35 @@ Public Class SetAccessRemoveCommand
 
             If _Right = "POP" Then
                 Using oPop3Access As New CylaTia.Administration.POPAccess
-                With oPop3Access
-                    .Host = ""
-                    .SetHost()
-                    .Account = "SYSTEM"
-                    .AddressMask = _IP
-                    .Mode = intMode
-                    .Right = modConfig.GetRight(_Right)
-                    .Status = 1
+                    With oPop3Access
+                        .Host = ""
+                        .SetHost()
+                        .Account = "SYSTEM"
+                        .AddressMask = _IP
+                        .Mode = intMode
+                        .Right = modConfig.GetRight(_Right)
+                        .Status = 1
 
-                    If oPop3Access.RemoveAccess() <> 0 Then
-                        Throw New Exception("Unable to remove access")
-                    End If
-                End With
+                        If oPop3Access.RemoveAccess() <> 0 Then
+                            Throw New Exception("Unable to remove access")
+                        End If
+                    End With
                 End Using
             Else
                 Using oSMTPAccess As New CylaTia.Administration.SMTPAccess
-                With oSMTPAccess
-                    .Host = ""
-                    .SetHost()
-                    .Account = "SYSTEM"
-                    .AddressMask = _IP
-                    .Mode = intMode
-                    .Right = modConfig.GetRight(_Right)
-                    .Status = 1
+                    With oSMTPAccess
+                        .Host = ""
+                        .SetHost()
+                        .Account = "SYSTEM"
+                        .AddressMask = _IP
+                        .Mode = intMode
+                        .Right = modConfig.GetRight(_Right)
+                        .Status = 1
 
-                    If oSMTPAccess.RemoveAccess() <> 0 Then
-                        Throw New Exception("Unable to remove access")
-                    End If
-                End With
+                        If oSMTPAccess.RemoveAccess() <> 0 Then
+                            Throw New Exception("Unable to remove access")
+                        End If
+                    End With
                 End Using
             End If
 
@@ -288,15 +288,14 @@ Public Class GetAccessCommand
 
   Protected Overrides Sub ProcessRecord()
     If Not String.IsNullOrEmpty(_Right) Then
-      Dim count As Integer
-      Dim msAccess As New List(Of Administration.SMTPAccess)
-      Dim psAccess As New List(Of Administration.POPAccess)
-      count = 0
+      Dim intMode As Integer
+      Dim lstSMTPAccess As New List(Of Administration.SMTPAccess)
+      Dim lstPOPAccess As New List(Of Administration.POPAccess)
       ' An explicit Mode overrides the configured default authorization for this right.
       If Mode = -1 Then
-        count = modConfig.GetDefaultAccessAuthorization(_Right, "")
+        intMode = modConfig.GetDefaultAccessAuthorization(_Right, "")
       Else
-        count = _Mode
+        intMode = _Mode
       End If
 
       If _Right = "POP" Then
@@ -307,27 +306,26 @@ Public Class GetAccessCommand
             .SetHost()
             .Account = ""
             .AddressMask = ""
-            .Mode = count
+            .Mode = intMode
             .Right = modConfig.GetRight(_Right)
             .Status = -1
 
-            Dim found As Integer = .FindFirstAccess()
-            If found = 1 Then
+            If .FindFirstAccess() = 1 Then
               Do
-                Dim _pop As New Administration.POPAccess
-                With _pop
+                Dim popEntry As New Administration.POPAccess
+                With popEntry
                   .Account = pop.Account
                   .AddressMask = pop.AddressMask
                   .Mode = pop.Mode
                   .Right = pop.Right
                   .Status = pop.Status
                 End With
-                psAccess.Add(_pop)
+                lstPOPAccess.Add(popEntry)
                 ' Each found record overwrites the search object's fields. They are copied into
                 ' a new object first, then the filter is reset before FindNextAccess.
                 pop.Account = ""
                 pop.AddressMask = ""
-                pop.Mode = count
+                pop.Mode = intMode
                 pop.Right = modConfig.GetRight(_Right)
                 pop.Status = -1
               Loop While pop.FindNextAccess() = 1
@@ -340,7 +338,7 @@ Public Class GetAccessCommand
         End Using
 
         ' The whole list is written as a single object, and an empty list when nothing matched.
-        Me.WriteObject(psAccess)
+        Me.WriteObject(lstPOPAccess)
       End If
       ' SMTP and RELAY both search SMTPAccess and differ only in the Right value from GetRight.
       If _Right = "SMTP" Or _Right = "RELAY" Then
@@ -352,26 +350,26 @@ Public Class GetAccessCommand
             .SetHost()
             .Account = ""
             .AddressMask = ""
-            .Mode = count
+            .Mode = intMode
             .Right = modConfig.GetRight(_Right)
             .Status = -1
 
             If smtp.FindFirstAccess() = 1 Then
 
               Do
-                Dim _smtp As New Administration.SMTPAccess
-                With _smtp
+                Dim smtpEntry As New Administration.SMTPAccess
+                With smtpEntry
                   .Account = smtp.Account
                   .AddressMask = smtp.AddressMask
                   .Mode = smtp.Mode
                   .Right = smtp.Right
                   .Status = smtp.Status
                 End With
-                msAccess.Add(_smtp)
+                lstSMTPAccess.Add(smtpEntry)
 
                 smtp.Account = ""
                 smtp.AddressMask = ""
-                smtp.Mode = count
+                smtp.Mode = intMode
                 smtp.Right = modConfig.GetRight(_Right)
                 smtp.Status = -1
               Loop While smtp.FindNextAccess() = 1
@@ -381,7 +379,7 @@ Public Class GetAccessCommand
           End With
         End Using
 
-        Me.WriteObject(msAccess)
+        Me.WriteObject(lstSMTPAccess)
       End If
     End If
   End Sub
