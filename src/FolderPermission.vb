@@ -44,8 +44,6 @@ Public Class GetFolderPermissionCommand
       ' supplies the account and the destination address.
       If Mailbox.Contains("@") Then
         Using addressMap As New Administration.AddressMap
-          Dim found As Integer = 0
-          Dim ok As Boolean = False
           With addressMap
             .Host = ""
             .SetHost()
@@ -55,9 +53,7 @@ Public Class GetFolderPermissionCommand
             .SourceAddress = "[SMTP:" & Mailbox & "]"
             .Status = -1
 
-            found = .GetAddressMap()
-            ok = found <> 0
-            If ok Then
+            If .GetAddressMap() <> 0 Then
               _Account = .Account
               'check the mailbox now 
               result = .DestinationAddress
@@ -120,18 +116,14 @@ Public Class GetFolderPermissionCommand
       Dim vwAccess As DataView
       Dim Access As DataRow
 
-      Dim resource As String
       Dim security As CylaTia.Security
-      Dim shareIdentity As String
 
       Me.WriteObject("FolderName" & ControlChars.Tab & "User" & ControlChars.Tab & "AccessRights")
       Me.WriteObject("----------" & ControlChars.Tab & "----" & ControlChars.Tab & "------------")
 
-      resource = ""
       security = New CylaTia.Security
       security.CurrentPostoffice = _Account
       security.CurrentUser = _Mailbox
-      shareIdentity = "SF:" & _Account.ToUpperInvariant & "/" & _Mailbox.ToUpperInvariant & "/" & _SharePath.ToUpperInvariant
 
       ' With Recurse, every folder below the folder follows it in the same table.
       Dim folders As New List(Of String) From {_SharePath}
@@ -143,15 +135,15 @@ Public Class GetFolderPermissionCommand
       End If
 
       For Each folder As String In folders
-      vwAccess = security.GetAccess(folder, "")
+        vwAccess = security.GetAccess(folder, "")
 
-      ' When GetAccess returns Nothing, only the two header lines are written.
-      If Not vwAccess Is Nothing Then
-        For Each Access In vwAccess.Table.Rows
-          Me.WriteObject(String.Format("{0}" & ControlChars.Tab & "{1}" & ControlChars.Tab & "{2}", folder, Access.Item("USER"), GetAccessString(Access.Item("ACL"))))
+        ' When GetAccess returns Nothing, only the two header lines are written.
+        If Not vwAccess Is Nothing Then
+          For Each Access In vwAccess.Table.Rows
+            Me.WriteObject(String.Format("{0}" & ControlChars.Tab & "{1}" & ControlChars.Tab & "{2}", folder, Access.Item("USER"), GetAccessString(Access.Item("ACL"))))
 
-        Next
-      End If
+          Next
+        End If
       Next
 
   End Sub
@@ -202,8 +194,6 @@ Public Class AddFolderPermissionCommand
       Dim result As String
       If Mailbox.Contains("@") Then
         Using addressMap As New Administration.AddressMap
-          Dim found As Integer = 0
-          Dim ok As Boolean = False
           With addressMap
             .Host = ""
             .SetHost()
@@ -213,9 +203,7 @@ Public Class AddFolderPermissionCommand
             .SourceAddress = "[SMTP:" & Mailbox & "]"
             .Status = -1
 
-            found = .GetAddressMap()
-            ok = found <> 0
-            If ok Then
+            If .GetAddressMap() <> 0 Then
               _Account = .Account
               'check the mailbox now 
               result = .DestinationAddress
@@ -300,8 +288,6 @@ Public Class AddFolderPermissionCommand
     If Not _User.Contains("{$ANONYMOUS}") And Not _User.Contains("{$EVERYONE}") Then
 
       Using mbx As New Mailbox
-        Dim found As Integer = 0
-        Dim ok As Boolean = False
         With mbx
           .Host = ""
           .SetHost()
@@ -309,10 +295,7 @@ Public Class AddFolderPermissionCommand
           .MailboxName = _User
           .Status = -1
 
-          found = .GetMailbox()
-          ok = found <> 0
-          If ok Then
-          Else
+          If .GetMailbox() = 0 Then
             Throw New ArgumentException("Mailbox does not exist under this postoffice", _User)
           End If
 
