@@ -158,17 +158,17 @@ Public Class SetPostofficeCommand
     End Set
   End Property
   Protected Overrides Sub ProcessRecord()
-    Dim pPostfix As Administration.Settings.Setting
+    Dim oSetting As Administration.Settings.Setting
 
     ' An unknown setting name throws, as it does in Get-CylaTiaPostoffice.
-    pPostfix = Administration.Settings.GetControl(_SettingName, Nothing)
-    If Not pPostfix Is Nothing Then
-      Dim pKey As New Dictionary(Of String, String)
+    oSetting = Administration.Settings.GetControl(_SettingName, Nothing)
+    If Not oSetting Is Nothing Then
+      Dim oDictionaryIndex As New Dictionary(Of String, String)
       ' Settings are addressed per postoffice through the "Postoffice" key.
-      pKey.Add("Postoffice", _PostofficeName)
+      oDictionaryIndex.Add("Postoffice", _PostofficeName)
 
-      pPostfix.value = _Value
-      If Not pPostfix.SetValue(pKey) Then
+      oSetting.value = _Value
+      If Not oSetting.SetValue(oDictionaryIndex) Then
         Throw New Exception("Unable to set value")
       End If
 
@@ -210,15 +210,13 @@ Public Class GetPostofficeCommand
     ' With no postoffice every postoffice is listed, and Setting is ignored.
     If String.IsNullOrEmpty(_PostofficeName) Then
       'return the list of postoffices
-      Dim list As New List(Of Administration.Postoffice)
       Dim office As New Administration.Postoffice
       With office
         .Account = ""
         .Status = -1
         .Name = _PostofficeName
 
-        Dim found As Integer = .FindFirstPostoffice()
-        If found = 1 Then
+        If .FindFirstPostoffice() = 1 Then
           Do
             ' A clone is written because FindNextPostoffice refills this same object.
             WriteObject(.Clone)
@@ -233,15 +231,15 @@ Public Class GetPostofficeCommand
     Else
       ' A postoffice given without a setting writes nothing.
       If Not String.IsNullOrEmpty(_SettingName) Then
-        Dim pPostfix As Administration.Settings.Setting
+        Dim oSetting As Administration.Settings.Setting
 
-        pPostfix = Administration.Settings.GetControl(_SettingName, Nothing)
-        If Not pPostfix Is Nothing Then
-          Dim pKey As New Dictionary(Of String, String)
-          pKey.Add("Postoffice", _PostofficeName)
+        oSetting = Administration.Settings.GetControl(_SettingName, Nothing)
+        If Not oSetting Is Nothing Then
+          Dim oDictionaryIndex As New Dictionary(Of String, String)
+          oDictionaryIndex.Add("Postoffice", _PostofficeName)
           ' FetchControlValue fills value for this postoffice and returns False when it cannot.
-          If pPostfix.FetchControlValue(pKey) Then
-            WriteObject(pPostfix.value)
+          If oSetting.FetchControlValue(oDictionaryIndex) Then
+            WriteObject(oSetting.value)
           Else
             Throw New ArgumentException("Unable to fetch value for setting", _SettingName)
           End If
