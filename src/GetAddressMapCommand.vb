@@ -34,16 +34,16 @@ Public Class GetAddressMapCommand
     End Property
 
     Protected Overrides Sub ProcessRecord()
-        Dim s As System.Collections.Generic.List(Of AddressMap)
-        Dim afx As AddressMap
+        Dim lstAddressMaps As System.Collections.Generic.List(Of AddressMap)
+        Dim oAddressMap As AddressMap
 
         ' Postoffice is optional when binding, but without it nothing is written and no error
         ' is raised.
         If Not String.IsNullOrEmpty(Postoffice) And Not String.IsNullOrEmpty(Mailbox) Then
             ' The mailbox name comes first, then the post office.
-            s = AddressMap.GetMailboxAddressMaps(_MailboxName, _PostofficeName)
-            For Each afx In s
-                WriteObject(afx)
+            lstAddressMaps = AddressMap.GetMailboxAddressMaps(_MailboxName, _PostofficeName)
+            For Each oAddressMap In lstAddressMaps
+                WriteObject(oAddressMap)
             Next
         End If
 

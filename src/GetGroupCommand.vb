@@ -38,12 +38,12 @@ Public Class GetGroupCommand
 		' When Setting is given, nothing is written and no error is raised.
 		If String.IsNullOrEmpty(_SettingName) Then
 			Dim oGroup As Administration.Group
-			Dim lngFilter As Integer = -1
+			Dim intFilter As Integer = -1
 			Dim strHost As String = ""
 
-			Dim s As System.Collections.Generic.List(Of Administration.Group)
-			s = Administration.Group.ListGroups(_PostofficeName, strHost, lngFilter)
-			For Each oGroup In s
+			Dim lstGroups As System.Collections.Generic.List(Of Administration.Group)
+			lstGroups = Administration.Group.ListGroups(_PostofficeName, strHost, intFilter)
+			For Each oGroup In lstGroups
 				WriteObject(oGroup)
 			Next
 

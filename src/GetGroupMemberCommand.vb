@@ -36,10 +36,10 @@ Public Class GetGroupMemberCommand
 	Protected Overrides Sub ProcessRecord()
 		If Not String.IsNullOrEmpty(_PostofficeName) And Not String.IsNullOrEmpty(_GroupName) Then
 
-			Dim s As System.Collections.Generic.List(Of GroupMember)
+			Dim lstGroupMembers As System.Collections.Generic.List(Of GroupMember)
 			' The post office comes first here, the reverse of GetMailboxAddressMaps.
-			s = GroupMember.ListGroupMembers(_PostofficeName, _GroupName)
-			For Each gm As GroupMember In s
+			lstGroupMembers = GroupMember.ListGroupMembers(_PostofficeName, _GroupName)
+			For Each gm As GroupMember In lstGroupMembers
 				WriteObject(gm)
 			Next
 		End If

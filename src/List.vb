@@ -182,13 +182,12 @@ Public Class GetListCommand
 
         If String.IsNullOrEmpty(_SettingName) Then
             'Get all lists
-            Dim intMaxLists As Integer = -1
             Dim strResults As String = ""
 
             Dim oList As New Administration.List
-            Dim lstLIsts As List(Of CylaTia.Administration.List) = oList.ListLists(_PostofficeName, strResults)
+            Dim lstLists As List(Of CylaTia.Administration.List) = oList.ListLists(_PostofficeName, strResults)
 
-            For Each oListObject As Administration.List In lstLIsts
+            For Each oListObject As Administration.List In lstLists
                 ' Lists are written one at a time rather than as a single collection.
                 WriteObject(oListObject)
             Next
