@@ -51,7 +51,7 @@ Public Class NewAddressMapCommand
 
         If Not String.IsNullOrEmpty(EMailAddress) And Not String.IsNullOrEmpty(Postoffice) And Not String.IsNullOrEmpty(Mailbox) Then
             With oAddressMap
-                .Host() = ""
+                .Host = ""
                 .SetHost()
                 .Account = Postoffice
                 ' The destination takes the form "[SF:postoffice/mailbox]", with names in the

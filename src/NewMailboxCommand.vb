@@ -40,8 +40,7 @@ Public Class NewMailboxCommand
             Return ""
         End Get
         Set(ByVal value As String)
-            Dim v As String = value
-            If Not String.IsNullOrEmpty(v) Then
+            If Not String.IsNullOrEmpty(value) Then
                 _DomainNames = Split(value, ",")
             End If
 

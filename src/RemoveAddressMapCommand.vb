@@ -51,7 +51,7 @@ Public Class RemoveAddressMapCommand
 
         If Not String.IsNullOrEmpty(EMailAddress) And Not String.IsNullOrEmpty(Postoffice) And Not String.IsNullOrEmpty(Mailbox) Then
             With oAddressMap
-                .Host() = ""
+                .Host = ""
                 .SetHost()
                 .Account = Postoffice
                 ' Both names are upper-cased here. For example, Sales and Jo give

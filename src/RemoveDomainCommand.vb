@@ -36,8 +36,7 @@ Public Class RemoveDomainCommand
     Protected Overrides Sub ProcessRecord()
         Dim oCylaTia As New ProvisionCylaTia()
 
-        ' This uses a new instance, unlike the shared calls in the other cmdlets. The return
-        ' value is ignored, so only exceptions report a failure.
+        ' The return value is ignored, so only exceptions report a failure.
         oCylaTia.DeleteDomain(_Domain, "")
 
     End Sub
